@@ -26,14 +26,14 @@ Partial Module Telegrams
     End Function
     Public Async Function sendMessage(destID As String, Text As String, RKM As ReplyKeyboardMarkup) As Task
         Try
-            Await BOT.SendTextMessageAsync(destID, Text, msgid, ParseMode.Markdown, replyMarkup:=RKM)
+            Await BOT.SendMessage(destID, Text, messageThreadId:=msgid, parseMode:=ParseMode.Markdown, replyMarkup:=RKM)
         Catch ex As Exception
             Logging(Now.ToString & ": ERROR Send " & ex.Message & "")
         End Try
     End Function
     Public Async Function sendInlineMessage(destID As String, Text As String, RKM As InlineKeyboardMarkup) As Task
         Try
-            Await BOT.SendTextMessageAsync(destID, Text, msgid, ParseMode.Markdown, replyMarkup:=RKM)
+            Await BOT.SendMessage(destID, Text, messageThreadId:=msgid, parseMode:=ParseMode.Markdown, replyMarkup:=RKM)
         Catch ex As Exception
             Logging(Now.ToString & ": ERROR Send " & ex.Message & "")
         End Try
@@ -47,8 +47,8 @@ Partial Module Telegrams
         If uid <> Nothing And msg <> Nothing Then
             ''ANSWER
             Try
-                Await BOT.AnswerCallbackQueryAsync(e.Id, "Meminta Data....")
-                Await BOT.DeleteMessageAsync(uid, msgid)
+                Await BOT.AnswerCallbackQuery(e.Id, "Meminta Data....")
+                Await BOT.DeleteMessage(uid, msgid)
             Catch exp As Exception
 
             End Try
@@ -109,7 +109,7 @@ Partial Module Telegrams
 
         Try
 
-            Await BOT.SendTextMessageAsync(destID, Text, msgid, ParseMode.Markdown, replyMarkup:=RKM)
+            Await BOT.SendMessage(destID, Text, messageThreadId:=msgid, parseMode:=ParseMode.Markdown, replyMarkup:=RKM)
         Catch ex As Exception
             Logging(Now.ToString & ": ERROR Send " & ex.Message & "")
         End Try

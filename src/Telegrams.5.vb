@@ -74,9 +74,9 @@ Partial Module Telegrams
         Dim marKup As InlineKeyboardMarkup = GetInlineKeyboard(buttonNominal.ToArray, buttonKode.ToArray)
 
         Try
-            Await BOT.SendTextMessageAsync(
+            Await BOT.SendMessage(
             chatId:=destID,
-            replyToMessageId:=msgid,
+            replyParameters:=msgid,
             text:=Text,
             parseMode:=Types.Enums.ParseMode.Markdown,
             replyMarkup:=marKup)
@@ -108,9 +108,9 @@ EndProcedure:
                 Dim marKup As InlineKeyboardMarkup = GetInlineKeyboard(buttonNoRek.ToArray, buttonNoRek.ToArray)
 
                 Try
-                    Await BOT.SendTextMessageAsync(
+                    Await BOT.SendMessage(
                     chatId:=destID,
-                    replyToMessageId:=msgid,
+                    replyParameters:=msgid,
                     text:=Text,
                     parseMode:=Types.Enums.ParseMode.Markdown,
                     replyMarkup:=marKup)
