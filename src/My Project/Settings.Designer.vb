@@ -14,100 +14,76 @@ Namespace My
             End Get
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("")>
-        Public Property TelegramToken() As String
+        Public ReadOnly Property TelegramToken() As String
             Get
                 Return CType(Me("TelegramToken"), String)
             End Get
-            Set
-                Me("TelegramToken") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("BPR")>
-        Public Property Naper() As String
+        Public ReadOnly Property Naper() As String
             Get
                 Return CType(Me("Naper"), String)
             End Get
-            Set
-                Me("Naper") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("https://api.telegram.org")>
-        Public Property BotApiServer() As String
+        Public ReadOnly Property BotApiServer() As String
             Get
                 Return CType(Me("BotApiServer"), String)
             End Get
-            Set
-                Me("BotApiServer") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("Data Source=localhost;Initial Catalog=ZenraVia;User ID=sa;Password=;Pooling=False")>
-        Public Property SQLConnection() As String
+        Public ReadOnly Property SQLConnection() As String
             Get
                 Return CType(Me("SQLConnection"), String)
             End Get
-            Set
-                Me("SQLConnection") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("http://localhost/topup")>
-        Public Property TopupURL() As String
+        Public ReadOnly Property TopupURL() As String
             Get
                 Return CType(Me("TopupURL"), String)
             End Get
-            Set
-                Me("TopupURL") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("")>
-        Public Property TopupUser() As String
+        Public ReadOnly Property TopupUser() As String
             Get
                 Return CType(Me("TopupUser"), String)
             End Get
-            Set
-                Me("TopupUser") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("")>
-        Public Property TopupKey() As String
+        Public ReadOnly Property TopupKey() As String
             Get
                 Return CType(Me("TopupKey"), String)
             End Get
-            Set
-                Me("TopupKey") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("1")>
-        Public Property Kas() As String
+        Public ReadOnly Property Kas() As String
             Get
                 Return CType(Me("Kas"), String)
             End Get
-            Set
-                Me("Kas") = Value
-            End Set
         End Property
     End Class
 End Namespace

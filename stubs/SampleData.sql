@@ -1,0 +1,37 @@
+-- Sample rows for tries with the stand-ins (run after src/Database/Schema.sql).
+-- Budi (chat 1001) is registered; Siti (081298765432) can register with DAFTAR; Andi and Rina
+-- share one phone number.
+INSERT INTO TBLNasabah VALUES ('0001', 'Budi Santoso', 'Jl. Merdeka 1', '3201010101010001', '081234567890', 'Pria', '1001');
+INSERT INTO TBLNasabah VALUES ('0002', 'Siti Aminah', 'Jl. Melati 2', '3201010101010002', '081298765432', 'Wanita', NULL);
+INSERT INTO TBLNasabah VALUES ('0003', 'Andi Wijaya', 'Jl. Mawar 3', '3201010101010003', '081200000000', 'Pria', NULL);
+INSERT INTO TBLNasabah VALUES ('0004', 'Rina Wijaya', 'Jl. Mawar 3', '3201010101010004', '081200000000', 'Wanita', NULL);
+GO
+INSERT INTO TBS_Nasabah VALUES ('01.0001', '0001', 'Tabungan Umum', 3.5);
+INSERT INTO TBS_Nasabah VALUES ('01.0002', '0002', 'Tabungan Umum', 3.5);
+INSERT INTO TBS_Transaksi VALUES ('TB0001', '01.0001', '2026-11-03', '1001', 0, 1500000, 1500000, 'Setoran', 'J1', 'teller', '1');
+INSERT INTO TBS_Transaksi VALUES ('TB0002', '01.0001', '2026-11-20', '2001', 250000, 0, 1250000, 'Penarikan', 'J2', 'teller', '1');
+INSERT INTO TBS_Transaksi VALUES ('TB0003', '01.0001', '2026-12-02', '1001', 0, 750000, 2000000, 'Setoran', 'J3', 'teller', '1');
+INSERT INTO TBS_Transaksi VALUES ('TB0004', '01.0001', '2026-12-05', '1002', 0, 5000, 2005000, 'Bunga', 'J4', 'auto', '1');
+INSERT INTO TBS_Transaksi VALUES ('TB0005', '01.0002', '2026-12-01', '1001', 0, 10000, 10000, 'Setoran', 'J5', 'teller', '1');
+GO
+INSERT INTO TBB_Nasabah_Q VALUES ('02.0001', '0001', 'Budi Santoso', 'Tabungan Berjangka 12 Bulan', 5.5, '2026-01-10', '2027-01-10', 200000, 2400000);
+INSERT INTO TBB_Transaksi VALUES ('BB0001', '02.0001', '2026-11-10', '1001', 0, 200000, 2200000);
+INSERT INTO TBB_Transaksi VALUES ('BB0002', '02.0001', '2026-12-10', '1001', 0, 200000, 2400000);
+INSERT INTO TBJ_Nasabah_Q VALUES ('03.0001', '0001', 'Budi Santoso', 6.25, '2026-06-01', '2027-06-01', 50000000);
+INSERT INTO TBJ_Bunga_Auto VALUES ('BJ0001', '03.0001', '2026-11-01', 260416, 52083);
+INSERT INTO TBJ_Bunga_Auto VALUES ('BJ0002', '03.0001', '2026-12-01', 260416, 52083);
+INSERT INTO KRK_Nasabah_Q VALUES ('04.0001', '0001', 'Budi Santoso', 50000000, 12, 2, '2026-03-01', '2027-03-01', 12500000, 1);
+INSERT INTO KRK_Transaksi VALUES ('RC0001', '04.0001', '2026-11-15', '3001', 10000000, 0, 10000000);
+INSERT INTO KRK_Transaksi VALUES ('RC0002', '04.0001', '2026-12-03', '3001', 2500000, 0, 12500000);
+GO
+INSERT INTO Piutang_B_Nasabah_Q VALUES ('05.0001', '0001', 'Budi Santoso', 12000000, 1.5, 'Flat', 8000000);
+INSERT INTO Piutang_B_Header_Q VALUES ('PB0001', '05.0001', 'Budi Santoso', 1, '2026-10-05', 1000000, 180000, 0, 1180000);
+INSERT INTO Piutang_B_Header_Q VALUES ('PB0002', '05.0001', 'Budi Santoso', 2, '2026-11-05', 1000000, 180000, 20000, 1200000);
+INSERT INTO PIUTANG_B_Tunggakan_Bln_2 VALUES ('05.0001', 'Budi Santoso', 12000000, 1.5, 'Flat', 8000000, 1, 1000000, 180000, 0, 1180000, 10);
+INSERT INTO Piutang_B_Kurang_Sum VALUES ('05.0001', 150000);
+GO
+INSERT INTO MoPulPriceList VALUES ('PLN20', '20000', 21500, 20500, 'PLN');
+INSERT INTO MoPulPriceList VALUES ('PLN50', '50000', 51500, 50500, 'PLN');
+INSERT INTO MoPulPriceList VALUES ('TSEL10', '10000', 11500, 10200, 'TELKOMSEL');
+INSERT INTO MoPulPriceList VALUES ('TSEL25', '25000', 26500, 25100, 'TELKOMSEL');
+GO
