@@ -34,8 +34,8 @@ Partial Module Telegrams
 							"" & " Nama     : " & row.Item("Nama") & "" & vbCrLf &
 							" " & "Limit    : " & Format(row.Item("Limit"), "###,##0") & "" & vbCrLf &
 							"" & " Saldo    : " & Format(row.Item("Saldo"), "###,##0") & "" & vbCrLf &
-							"" & " Periode  : " & Format(Fungsi.GetFirstDayOfMonth(), "dd.MM.yyy") & "" & vbCrLf &
-							"" & "            " & Format(Date.Today.Date, "dd.MM.yyy") & "" & vbCrLf &
+							"" & " Periode  : " & Format(Fungsi.GetFirstDayOfLastMonth(), "dd.MM.yyy") & "" & vbCrLf &
+							"" & "            " & Format(Fungsi.GetLastDayOfLastMonth(), "dd.MM.yyy") & "" & vbCrLf &
 							"" & " Dalam Ribuan Rupiah" & vbCrLf &
 							"" & "---------------------------" & vbCrLf &
 							"" & "Tgl       Nominal     Saldo" & vbCrLf &

@@ -13,7 +13,7 @@ Partial Module Telegrams
     ''' </summary>
     Private Async Function MessageHandler(ByVal uid As String, ByVal msg As String) As Task
 
-        Dim rm As String = ""
+        Dim rm As String = CEK_Steps(uid, "Steps")
 
         ' This check must stay first: while uid equals RegisteringID, every message goes to
         ' REGISTER, including "/start" and menu commands.
@@ -168,6 +168,15 @@ Partial Module Telegrams
             Await sendInlineMessage(uid, "Silahkan pilih menu", IRKM_ECommerce)
 
         ElseIf rm = "Request IDPEL" Then
+            ' Steps, PulsaOP, Nominal, IDPEL, Harga, TBS_Rek, Tanggal, HPP, SaldoTBS
+            Dim Data() As String = CEK_Steps(uid, "All").Split("#")
+            Dim cmdKode As New SqlClient.SqlCommand("SELECT Kode FROM MoPulPriceList WHERE Operator=@Operator AND Nominal=@Nominal", SQL_Conn.Open)
+            cmdKode.Parameters.AddWithValue("@Operator", Data(1))
+            cmdKode.Parameters.AddWithValue("@Nominal", Data(2))
+            Dim Kode As String = cmdKode.ExecuteScalar
+            Save_IDPel(uid, msg, "Topup", Kode)
+            ' The provider's answer (message, SN, TR_ID, deposit) is for the operator's log.
+            Logging(Now.ToString & ": " & Topup(uid & Format(Now, "yyMMddHHmmssfff"), msg, Kode, Data(1), Data(4), Data(7), Data(5), Data(8)))
         End If
 
     End Function

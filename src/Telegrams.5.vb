@@ -93,6 +93,7 @@ EndProcedure:
         Dim strcom As String
         Dim strsearchTBS As String
 
+        Call Load_TBS_Nasabah()
         strcom = "TelegramID='" + destID + "'"
         Public_Var.dvTBLNasabah = New DataView(Public_Var.dsTBLNasabah.Tables(0), strcom, "No_ID ASC", DataViewRowState.CurrentRows)
         If Public_Var.dvTBLNasabah.Count > 0 Then

@@ -29,7 +29,7 @@ Partial Module Telegrams
                     "WHERE No_Rek='" & row("No_Rek").ToString.Replace("'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & GetFirstDayOfLastMonth() & "' AND '" & GetLastDayOfLastMonth() & "' Order By Tgl_Trx DESC,No_Trx DESC"
                     Try
                         DataTableCreate(sql, dtTbs_Cek_Mutasi_Thn)
-                        Dim msg As String = "No Rek   : " & row("No_Rek") & "" & vbCrLf & "" & " Nama     : " & row("Nama_Nasabah") & "" & vbCrLf & " " & "Saldo    : " & Format(row("Saldo"), "###,##0") & "" & vbCrLf & "" & " Periode  : " & Format(GetFirstDayOfMonth(), "dd.MM.yyy") & "" & vbCrLf & "" & "            " & Format(Date.Today.Date, "dd.MM.yyy") & "" & vbCrLf & "" & " Dalam Ribuan Rupiah" & vbCrLf & "" & "---------------------------" & vbCrLf & "" & "Tgl       Nominal     Saldo" & vbCrLf & "" & "---------------------------" & vbCrLf & ""
+                        Dim msg As String = "No Rek   : " & row("No_Rek") & "" & vbCrLf & "" & " Nama     : " & row("Nama_Nasabah") & "" & vbCrLf & " " & "Saldo    : " & Format(row("Saldo"), "###,##0") & "" & vbCrLf & "" & " Periode  : " & Format(GetFirstDayOfLastMonth(), "dd.MM.yyy") & "" & vbCrLf & "" & "            " & Format(GetLastDayOfLastMonth(), "dd.MM.yyy") & "" & vbCrLf & "" & " Dalam Ribuan Rupiah" & vbCrLf & "" & "---------------------------" & vbCrLf & "" & "Tgl       Nominal     Saldo" & vbCrLf & "" & "---------------------------" & vbCrLf & ""
                         For Each rowPelunasan As DataRow In dtTbs_Cek_Mutasi_Thn.Rows
                             ' Amounts are shown in thousands and rounded, e.g. 1,250,000 becomes
                             ' "1,250", padded to 9 characters. Longer values are not cut and will

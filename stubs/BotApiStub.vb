@@ -56,10 +56,14 @@ Public Class BotApiStub
             answer = Refusal(400, "Bad Request: " & ex.Message)
         End Try
         Dim bytes = Encoding.UTF8.GetBytes(answer)
-        ctx.Response.StatusCode = status
-        ctx.Response.ContentType = "application/json"
-        ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
-        ctx.Response.Close()
+        Try
+            ctx.Response.StatusCode = status
+            ctx.Response.ContentType = "application/json"
+            ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
+            ctx.Response.Close()
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is HttpListenerException
+            ' The caller has gone, e.g. a bot stopped in the middle of a long poll.
+        End Try
     End Sub
 
     Private Shared Function Refusal(code As Integer, description As String) As String
