@@ -58,6 +58,10 @@ Public Class BotFixture
         For Each row In {"PLN20,20000,21500,20500,PLN", "TSEL10,10000,11500,10200,TELKOMSEL"}
             Exec("INSERT INTO MoPulPriceList VALUES (@p0,@p1,@p2,@p3,@p4)", row.Split(","c))
         Next
+        ' The stand-in types an empty answer's columns as text, and dsTBS_Nasabah keeps the types of
+        ' its first load: the bank has a savings account before the start, as a real one would.
+        Exec("INSERT INTO TBS_Nasabah VALUES ('S3030','3030','Umum',3.5)")
+        Exec("INSERT INTO TBS_Transaksi (No_Trx,No_Rek,Tgl_Trx,Kode_Trx,Debet,Kredit,Saldo) VALUES ('S3030','S3030',@p0,'1001',0,1000.5,1000.5)", Date.Today)
         Post("http://127.0.0.1:" & Provider.Port & "/deposit?amount=1000000")
         File.Delete(LogFile)
         Context = New Global.ZenraVia.AppContext()
@@ -149,7 +153,7 @@ Public Class Member
         Thread.Sleep(300)
         Dim got = Read(Seen)
         Assert.Equal(count, got.Count)
-        Seen = got.Last().Id
+        If count > 0 Then Seen = got.Last().Id
         Return got
     End Function
 
