@@ -199,6 +199,6 @@ Public Class BotApiStub
                 Next
             End If
         End SyncLock
-        Return list.ToJsonString()
+        Return list.ToJsonString(New Text.Json.JsonSerializerOptions With {.Encoder = Text.Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping})
     End Function
 End Class
