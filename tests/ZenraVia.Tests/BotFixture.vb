@@ -147,8 +147,14 @@ Public Class Member
         End Using
     End Function
 
-    ''' <summary>Waits for the given number of new replies, and makes sure no more follow.</summary>
-    Public Function Replies(count As Integer) As List(Of Reply)
+    ''' <summary>
+    ''' Sends a text or presses a button, waits for the given number of new replies, and makes
+    ''' sure no more follow.
+    ''' </summary>
+    Private Function Act(action As String, value As String, count As Integer) As List(Of Reply)
+        Using web As New WebClient
+            web.DownloadString(Url(action) & "&" & If(action = "send", "text", "button") & "=" & Uri.EscapeDataString(value))
+        End Using
         BotFixture.WaitFor(Function() Read(Seen).Count >= count)
         Thread.Sleep(300)
         Dim got = Read(Seen)
@@ -158,17 +164,11 @@ Public Class Member
     End Function
 
     Public Function Say(text As String, Optional count As Integer = 1) As List(Of Reply)
-        Using web As New WebClient
-            web.DownloadString(Url("send") & "&text=" & Uri.EscapeDataString(text))
-        End Using
-        Return Replies(count)
+        Return Act("send", text, count)
     End Function
 
     Public Function Press(label As String, Optional count As Integer = 1) As List(Of Reply)
-        Using web As New WebClient
-            web.DownloadString(Url("press") & "&button=" & Uri.EscapeDataString(label))
-        End Using
-        Return Replies(count)
+        Return Act("press", label, count)
     End Function
 
     Public Function Ask(text As String) As Reply
