@@ -38,13 +38,14 @@ Module Fungsi
         Dim nistTime As String = ""
         Try
             Const PORT_NUMBER As Integer = 13 'NIST Time Protocol
-            Dim ipAddress As Net.Sockets.TcpClient = New Net.Sockets.TcpClient(host, PORT_NUMBER)
-            Dim tcpStream As Stream = ipAddress.GetStream()
-            Dim srStream As StreamReader = New StreamReader(tcpStream)
+            Using ipAddress As Net.Sockets.TcpClient = New Net.Sockets.TcpClient(host, PORT_NUMBER)
+                Dim tcpStream As Stream = ipAddress.GetStream()
+                Dim srStream As StreamReader = New StreamReader(tcpStream)
 
-            ' Port 13 sends one line and closes, so ReadToEnd returns after the server hangs up.
-            nistTime = srStream.ReadToEnd()
-            srStream.Close()
+                ' Port 13 sends one line and closes, so ReadToEnd returns after the server hangs up.
+                nistTime = srStream.ReadToEnd()
+                srStream.Close()
+            End Using
 
             ' SDate is set here as a side effect; the function still returns the raw text.
             GetHourMinuteSecondFromNISTTime(nistTime)

@@ -66,7 +66,7 @@ Partial Module Telegrams
                     Catch ex As Exception
                         ' A failure is reported locally, and the loop moves on to the member's
                         ' next account.
-                        MsgBox("ERROR Cek Mutasi TBB" & vbCrLf & ex.Message, MsgBoxStyle.Critical)
+                        Logging(Now.ToString & ": ERROR Cek Mutasi TBB " & ex.Message)
                     End Try
                 Next
             Else
@@ -98,7 +98,7 @@ Partial Module Telegrams
                     ' Only transactions from the first of this month through today are listed,
                     ' excluding Kode_Trx 1002. Nominal adds Debet and Kredit and is marked D
                     ' whenever Debet is positive.
-                    str = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM KRK_Transaksi WHERE No_Rek='" & Replace(r("No_Rek").ToString, "'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & GetFirstDayOfMonth() & "' AND '" & Date.Today.Date & "' Order By Tgl_Trx DESC,No_Trx DESC"
+                    str = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM KRK_Transaksi WHERE No_Rek='" & Replace(r("No_Rek").ToString, "'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & Format(GetFirstDayOfMonth(), "yyyyMMdd") & "' AND '" & Format(Date.Today.Date, "yyyyMMdd") & "' Order By Tgl_Trx DESC,No_Trx DESC"
                     Try
                         DataTableCreate(str, tblKRKTmp)
                         str1 = "No Rek   : " & r("No_Rek") & "" & vbNewLine & ""
@@ -129,7 +129,7 @@ Partial Module Telegrams
                         Next
                         Await sendMessage(uid, "``` " & str1 & "```", RKM_RC)
                     Catch ex As Exception
-                        MsgBox("ERROR Cek Mutasi TBS" & vbCrLf & ex.Message, MsgBoxStyle.Critical)
+                        Logging(Now.ToString & ": ERROR Cek Mutasi TBS " & ex.Message)
                     End Try
 
                 Next

@@ -24,7 +24,7 @@ Partial Module Telegrams
 					' Nominal is Debet + Kredit, and Kode records the side: 'D' when Debet > 0,
 					' otherwise 'K'. Rows with Kode_Trx '1002' are excluded. Newest rows come
 					' first.
-					SQLQuery = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM KRK_Transaksi WHERE No_Rek='" & row.Item("No_Rek") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & Fungsi.GetFirstDayOfLastMonth() & "' AND '" & Fungsi.GetLastDayOfLastMonth() & "' Order By Tgl_Trx DESC,No_Trx DESC"
+					SQLQuery = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM KRK_Transaksi WHERE No_Rek='" & row.Item("No_Rek") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & Format(Fungsi.GetFirstDayOfLastMonth(), "yyyyMMdd") & "' AND '" & Format(Fungsi.GetLastDayOfLastMonth(), "yyyyMMdd") & "' Order By Tgl_Trx DESC,No_Trx DESC"
 					Try
 						Fungsi.DataTableCreate(SQLQuery, dt1)
 
@@ -65,8 +65,8 @@ Partial Module Telegrams
 						' the header.
 						Await sendMessage(uid, "``` " & msg & "```", RKM_RC)
 					Catch ex As Exception
-						MsgBox("ERROR Cek Mutasi TBS" & vbCrLf &
-									ex.Message, MsgBoxStyle.Critical)
+						Logging(Now.ToString & ": ERROR Cek Mutasi TBS " &
+									ex.Message)
 					End Try
 				Next
 			Else
@@ -132,8 +132,8 @@ Partial Module Telegrams
 							"" & tmp2 & ""
 						Await sendMessage(uid, "``` " & msg & "```", RKM_Kredit)
 					Catch ex As Exception
-						MsgBox("ERROR Cek Mutasi Pinjaman" & vbCrLf &
-						   ex.Message, MsgBoxStyle.Critical)
+						Logging(Now.ToString & ": ERROR Cek Mutasi Pinjaman " &
+						   ex.Message)
 					End Try
 
 				Next

@@ -25,6 +25,7 @@ Partial Module Telegrams
                 Dim Pesan As String
                 Dim dt_Tunggakan As New DataTable
                 For Each dr As DataRow In dt_Rek.Rows
+                    Pesan = ""
                     Query = "SELECT PIUTANG_B_Tunggakan_Bln_2.No_Rek , PIUTANG_B_Tunggakan_Bln_2.Nama_Nasabah, PIUTANG_B_Tunggakan_Bln_2.Pinjaman, PIUTANG_B_Tunggakan_Bln_2.Bunga,PIUTANG_B_Tunggakan_Bln_2.Jenis, PIUTANG_B_Tunggakan_Bln_2.Sisa, PIUTANG_B_Tunggakan_Bln_2.Bulan,ISNULL( PIUTANG_B_Tunggakan_Bln_2.Pokok_Rp,0) AS Pokok,ISNULL( PIUTANG_B_Tunggakan_Bln_2.Bunga_Rp,0) AS Bunga_Rp,ISNULL( PIUTANG_B_Tunggakan_Bln_2.Denda,0) as Denda, PIUTANG_B_Tunggakan_Bln_2.Jumlah, PIUTANG_B_Tunggakan_Bln_2.Hari, Piutang_B_Kurang_Sum.Jumlah AS TLalu FROM PIUTANG_B_Tunggakan_Bln_2 LEFT OUTER JOIN Piutang_B_Kurang_Sum Piutang_B_Kurang_Sum ON PIUTANG_B_Tunggakan_Bln_2.No_Rek = Piutang_B_Kurang_Sum.No_Rek WHERE PIUTANG_B_Tunggakan_Bln_2.No_Rek='" & dr("No_Rek").ToString.Replace("'", "''") & "'"
                     Try
                         DataTableCreate(Query, dt_Tunggakan)
@@ -42,18 +43,18 @@ Partial Module Telegrams
                             Dim Bunga_Pokok As String = Format(dr_Tunggakan("Bunga_Rp"), "###,##0")
                             Dim Denda As String = Format(dr_Tunggakan("Denda"), "###,##0")
                             Dim Tagihan As String = Format(dr_Tunggakan("Jumlah"), "###,##0")
-                            Dim SBulan As String = Format(dr_Tunggakan("Tlalu"), "###,##0")
-                            ' The total is last period's shortfall plus the current bill, for
-                            ' example 150000 + 300000 gives "450,000".
-                            Dim Total_Tagihan As String = Format(dr_Tunggakan("Tlalu") + dr_Tunggakan("Jumlah"), "###,##0")
+                            Dim SBulan As String = Format(If(IsDBNull(dr_Tunggakan("Tlalu")), 0, dr_Tunggakan("Tlalu")), "###,##0")
+                            ' The total is last period's shortfall (0 when there is none) plus the
+                            ' current bill, for example 150000 + 300000 gives "450,000".
+                            Dim Total_Tagihan As String = Format(If(IsDBNull(dr_Tunggakan("Tlalu")), 0, dr_Tunggakan("Tlalu")) + dr_Tunggakan("Jumlah"), "###,##0")
                             Dim Bulan As String = Format(dr_Tunggakan("Bulan"), "###,##0")
                             ' Pesan is overwritten on each row, so only the last row of this
-                            ' account is sent.
+                            ' account is sent; an account without rows sends nothing.
                             Pesan = "``` Rekening        : " & No_Rek & vbNewLine & " Nama            : " & Nama_Nasabah & vbNewLine & " Pinjaman Awal   : " & Pinjaman & vbNewLine & " Suku Bunga      : " & Bunga & "% " & Jenis_Pinjaman & vbNewLine & " Sisa Kredit     : " & Sisa & vbNewLine & "    Jumlah Angsuran : " & Bulan & " Kali" & vbNewLine & "    Pokok           : " & Pokok & vbNewLine & "    Bunga           : " & Bunga_Pokok & vbNewLine & "    Denda           : " & Denda & vbNewLine & "    Tunggakan Lalu  : " & SBulan & vbNewLine & "    Tagihan Total   : " & Total_Tagihan & "```"
                         Next
-                        Await sendMessage(uid, Pesan, RKM_Kredit)
+                        If Pesan <> "" Then Await sendMessage(uid, Pesan, RKM_Kredit)
                     Catch ex As Exception
-
+                        Logging(Now.ToString & ": ERROR Cek Tagihan " & dr("No_Rek").ToString & " " & ex.Message)
                     End Try
 
                 Next
@@ -78,7 +79,7 @@ Partial Module Telegrams
     ''' <summary>
     ''' The Harga and HPP parameters hide the module fields of the same names inside this method.
     ''' </summary>
-    Private Async Sub GET_Result(ByVal Source As String, ByVal ReffID As String, ByVal PulsaOP As String, ByVal Number As String, ByVal Harga As Double, ByVal HPP As Double, ByVal Kode As String, ByVal TBSRek As String, ByVal Saldo As Double)
+    Private Async Function GET_Result(ByVal Source As String, ByVal ReffID As String, ByVal PulsaOP As String, ByVal Number As String, ByVal Harga As Double, ByVal HPP As Double, ByVal Kode As String, ByVal TBSRek As String, ByVal Saldo As Double) As Task
         status = doc.DocumentElement.GetElementsByTagName("status").Item(0).InnerText.ToString & vbNewLine
         ' Status 1 records the outcome. Status 0 debits a Topup and reports it as in progress. Any
         ' other value only saves the record and reports failure.
@@ -113,7 +114,14 @@ Partial Module Telegrams
                     SAVE_Trx("UPDATE", ReffID, Number, Kode)
                 End If
             Else
-                SAVE_Trx("UPDATE", ReffID, Number, Kode)
+                ' Like a PLN token, a Topup that succeeds at once is saved and debited here.
+                SAVE_Trx(If(Source = "Topup", "SAVE", "UPDATE"), ReffID, Number, Kode)
+                If Source = "Topup" Then
+                    GET_NUM()
+                    INS_NUM()
+                    UPDATE_TBS_Transaksi(TBSRek, Harga, Saldo)
+                    INSERT_Transaksi(HPP, Harga, Harga - HPP, Kode, TBSRek, TBSTrx)
+                End If
                 Await sendMessage(uid, "Transaksi Sukses", RKM_Default)
             End If
             Result = message & "SN : " & sn & vbNewLine & "TR_ID : " & tr_id & "SALDO : " & balance
@@ -149,6 +157,6 @@ Partial Module Telegrams
         End If
         ' The status is saved on every branch, success, pending or failure.
         Save_Status(uid)
-    End Sub
+    End Function
 
 End Module

@@ -15,7 +15,7 @@ Imports Telegram.Bot.Types.ReplyMarkups
 Partial Module Telegrams
     Public Async Function HandleUpdateAsync(botClient As ITelegramBotClient, update As Update, cancellationToken As CancellationToken) As Task
         If update.Type = UpdateType.CallbackQuery Then
-            CallbackQuery(update.CallbackQuery)
+            Await CallbackQuery(update.CallbackQuery)
         ElseIf update.Message IsNot Nothing AndAlso update.Message.Type = MessageType.Text Then
             uid = update.Message.Chat.Id
             msg = update.Message.Text
@@ -38,7 +38,7 @@ Partial Module Telegrams
             Logging(Now.ToString & ": ERROR Send " & ex.Message & "")
         End Try
     End Function
-    Private Async Sub CallbackQuery(e As CallbackQuery)
+    Private Async Function CallbackQuery(e As CallbackQuery) As Task
         Dim STP As String = ""
         uid = e.From.Id.ToString
         msg = e.Data.ToString
@@ -80,6 +80,8 @@ Partial Module Telegrams
                     Await PilihTBS(uid, "Pilih Rekening :")
 
                 ElseIf STP = "Request TBS_Rek" Then
+                    ' The price of this member's own open order (Steps, PulsaOP, Nominal, IDPEL, Harga, ...).
+                    Dim Harga As Double = CEK_Steps(uid, "All").Split("#")(4)
                     Dim Data() As String = msg.Split("#")
                     Dim TBS As String = Data(0)
                     Dim saldo As Double = Data(1).Replace("Saldo : ", "")
@@ -97,7 +99,7 @@ Partial Module Telegrams
 
         End If
 
-    End Sub
+    End Function
     Public Async Function PREPAID(destID As String, Text As String) As Task
         Dim Keys As New List(Of String)
 

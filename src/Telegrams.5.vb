@@ -60,9 +60,12 @@ Partial Module Telegrams
             For Each row As DataRow In dr
                 row.Delete()
             Next
+            ' Removes the deleted rows from Rows, which the buttons below are built from.
+            Public_Var.dtPrepaidOP.AcceptChanges()
 
         Catch ex As Exception
-            MsgBox(ex.Message, MsgBoxStyle.Critical)
+            Call Logging(Now.ToString + ": ERROR Pilih Nominal " + ex.Message.ToString)
+            GoTo EndProcedure
         End Try
 
         Dim buttonNominal As New List(Of String)
@@ -76,7 +79,7 @@ Partial Module Telegrams
         Try
             Await BOT.SendMessage(
             chatId:=destID,
-            replyParameters:=msgid,
+            replyParameters:=New Types.ReplyParameters With {.MessageId = msgid, .AllowSendingWithoutReply = True},
             text:=Text,
             parseMode:=Types.Enums.ParseMode.Markdown,
             replyMarkup:=marKup)
@@ -111,7 +114,7 @@ EndProcedure:
                 Try
                     Await BOT.SendMessage(
                     chatId:=destID,
-                    replyParameters:=msgid,
+                    replyParameters:=New Types.ReplyParameters With {.MessageId = msgid, .AllowSendingWithoutReply = True},
                     text:=Text,
                     parseMode:=Types.Enums.ParseMode.Markdown,
                     replyMarkup:=marKup)
@@ -175,6 +178,7 @@ EndProcedure:
                 Await sendMessage(uid, pesan, RKM_Default)
             Catch ex As Exception
                 RegisteringID = Nothing
+                Logging(Now.ToString & ": ERROR Register " & ex.Message)
             End Try
         Else
             RegisteringID = Nothing

@@ -68,8 +68,8 @@ Partial Module Telegrams
                     Dim dt_Sharing As New DataTable
                     ' Nominal adds both sides, and Kode is D only when Debet is above zero. The
                     ' range runs from the first day of this month to today.
-                    sSQL = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM TBS_Transaksi WHERE No_Rek='" & dr_RK_QUE("No_Rek").ToString.Replace("'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & GetFirstDayOfMonth() & "' AND '" & DateTime.Today.Date & "' Order By Tgl_Trx DESC,No_Trx DESC"
-                    ' A failure on one account shows a message box on the host and sends nothing
+                    sSQL = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM TBS_Transaksi WHERE No_Rek='" & dr_RK_QUE("No_Rek").ToString.Replace("'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & Format(GetFirstDayOfMonth(), "yyyyMMdd") & "' AND '" & Format(DateTime.Today.Date, "yyyyMMdd") & "' Order By Tgl_Trx DESC,No_Trx DESC"
+                    ' A failure on one account is written to ErrorLog.txt and sends nothing
                     ' for that account, then the loop goes on to the next.
                     Try
                         Call DataTableCreate(sSQL, dt_Sharing)
@@ -96,7 +96,7 @@ Partial Module Telegrams
                         Next
                         Await sendMessage(uid, "``` " & msg & "```", RKM_Tabungan)
                     Catch ex As Exception
-                        MsgBox("ERROR Cek Mutasi TBS" & vbNewLine & ex.Message, MsgBoxStyle.Critical)
+                        Logging(Now.ToString & ": ERROR Cek Mutasi TBS " & ex.Message)
                     End Try
 
                 Next

@@ -26,7 +26,7 @@ Partial Module Telegrams
                     ' 'D' whenever Debet is positive, otherwise 'K'. Kode_Trx 1002 rows are left
                     ' out, and rows come newest first.
                     sql = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM TBS_Transaksi " &
-                    "WHERE No_Rek='" & row("No_Rek").ToString.Replace("'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & GetFirstDayOfLastMonth() & "' AND '" & GetLastDayOfLastMonth() & "' Order By Tgl_Trx DESC,No_Trx DESC"
+                    "WHERE No_Rek='" & row("No_Rek").ToString.Replace("'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & Format(GetFirstDayOfLastMonth(), "yyyyMMdd") & "' AND '" & Format(GetLastDayOfLastMonth(), "yyyyMMdd") & "' Order By Tgl_Trx DESC,No_Trx DESC"
                     Try
                         DataTableCreate(sql, dtTbs_Cek_Mutasi_Thn)
                         Dim msg As String = "No Rek   : " & row("No_Rek") & "" & vbCrLf & "" & " Nama     : " & row("Nama_Nasabah") & "" & vbCrLf & " " & "Saldo    : " & Format(row("Saldo"), "###,##0") & "" & vbCrLf & "" & " Periode  : " & Format(GetFirstDayOfLastMonth(), "dd.MM.yyy") & "" & vbCrLf & "" & "            " & Format(GetLastDayOfLastMonth(), "dd.MM.yyy") & "" & vbCrLf & "" & " Dalam Ribuan Rupiah" & vbCrLf & "" & "---------------------------" & vbCrLf & "" & "Tgl       Nominal     Saldo" & vbCrLf & "" & "---------------------------" & vbCrLf & ""
@@ -50,9 +50,9 @@ Partial Module Telegrams
                         ' in a fixed-width font.
                         Await sendMessage(uid, "``` " & msg & "```", RKM_Tabungan)
                     Catch ex As Exception
-                        ' A failure skips only this account. The error shows on the server's
-                        ' screen and the member gets nothing for it.
-                        MsgBox("ERROR Cek Mutasi TBS Last Month" & vbCrLf & ex.Message, MsgBoxStyle.Critical)
+                        ' A failure skips only this account. The error goes to ErrorLog.txt
+                        ' and the member gets nothing for it.
+                        Logging(Now.ToString & ": ERROR Cek Mutasi TBS Last Month " & ex.Message)
                     End Try
                 Next
             Else
@@ -95,7 +95,7 @@ Partial Module Telegrams
                         Next
                         Await sendMessage(uid, "``` " & msg & "```", RKM_TBB)
                     Catch ex As Exception
-                        MsgBox("ERROR Cek Mutasi TBB" & vbCrLf & ex.Message, MsgBoxStyle.Critical)
+                        Logging(Now.ToString & ": ERROR Cek Mutasi TBB " & ex.Message)
                     End Try
                 Next
             Else

@@ -225,18 +225,19 @@ Partial Module Telegrams
             .CommandText = "SELECT * FROM Telegram_Prepaid WHERE UID=@UID AND Status=0"
             .Parameters.AddWithValue("@UID", UID)
             Reader = Cmd.ExecuteReader
-            While Reader.Read
-                If Reader.HasRows Then
-                    If ValuetoRead = "Steps" Then
-                        Return Reader("Steps")
-                    ElseIf ValuetoRead = "All" Then
-                        Return Reader("Steps") & "#" & Reader("PulsaOP") & "#" & Reader("Nominal") & "#" & Reader("IDPEL") & "#" & Reader("Harga") & "#" & Reader("TBS_Rek") & "#" & Reader("Tanggal") & "#" & Reader("HPP") & "#" & Reader("SaldoTBS")
+            Using Reader
+                While Reader.Read
+                    If Reader.HasRows Then
+                        If ValuetoRead = "Steps" Then
+                            Return Reader("Steps")
+                        ElseIf ValuetoRead = "All" Then
+                            Return Reader("Steps") & "#" & Reader("PulsaOP") & "#" & Reader("Nominal") & "#" & Reader("IDPEL") & "#" & Reader("Harga") & "#" & Reader("TBS_Rek") & "#" & Reader("Tanggal") & "#" & Reader("HPP") & "#" & Reader("SaldoTBS")
+                        End If
+                    Else
+                        Return ""
                     End If
-                Else
-                    Return ""
-                End If
-            End While
-            Reader.Close()
+                End While
+            End Using
         End With
         Return Nothing
     End Function
@@ -264,11 +265,12 @@ Partial Module Telegrams
                                        "<commands>topup</commands>" & vbNewLine &
                                        "<username>" & username & "</username>" & vbNewLine &
                                        "<ref_id>" & ref_id & "</ref_id>" & vbNewLine &
-                                       "<hp>" & Number & "</hp>" & vbNewLine &
+                                       "<hp>" & System.Security.SecurityElement.Escape(Number) & "</hp>" & vbNewLine &
                                        "<pulsa_code>" & Kode & "</pulsa_code>" & vbNewLine &
                                        "<sign>" & signature & "</sign>" & vbNewLine &
                                        "</mp>"
 
+        doc = Nothing
         Try
             Dim req As HttpWebRequest = WebRequest.Create(URL)
             Dim ReqText As String = Str
@@ -287,19 +289,20 @@ Partial Module Telegrams
                 dataStream.Write(byteArray, 0, byteArray.Length)
             End Using
 
-            Dim res As HttpWebResponse = req.GetResponse()
+            Using res As HttpWebResponse = req.GetResponse()
 
-            doc = New XmlDocument()
-            Dim xmlReader As XmlTextReader = Nothing
-            xmlReader = New XmlTextReader(res.GetResponseStream())
-            ' Without a resolver, the response XML cannot pull in external entities or DTDs.
-            xmlReader.XmlResolver = Nothing
-            doc.Load(xmlReader)
+                doc = New XmlDocument()
+                Dim xmlReader As XmlTextReader = Nothing
+                xmlReader = New XmlTextReader(res.GetResponseStream())
+                ' Without a resolver, the response XML cannot pull in external entities or DTDs.
+                xmlReader.XmlResolver = Nothing
+                doc.Load(xmlReader)
+            End Using
 
-            GET_Result("Topup", ref_id, PulsaOP, Number, Harga, HPP, Kode, TBSRek, Saldo)
+            GET_Result("Topup", ref_id, PulsaOP, Number, Harga, HPP, Kode, TBSRek, Saldo).Wait()
         Catch ex As Exception
-            ' This runs for any failure, including one inside GET_Result. If no response has ever
-            ' been loaded, doc is Nothing and the result is "KONEKSI ERROR".
+            ' This runs for any failure, including one inside GET_Result. If this request loaded no
+            ' response, doc is Nothing and the result is "KONEKSI ERROR".
             Try
                 Result = doc.InnerText.ToString
             Catch ex2 As Exception
@@ -375,7 +378,7 @@ Partial Module Telegrams
                 .ExecuteNonQuery()
             End With
         Catch ex As Exception
-            MsgBox("ERROR INSERT_Transaksi " & ex.Message, vbCritical)
+            Logging(Now.ToString & ": ERROR INSERT_Transaksi " & ex.Message)
         End Try
     End Sub
 
@@ -438,7 +441,7 @@ Partial Module Telegrams
             Try
                 .ExecuteNonQuery()
             Catch ex As Exception
-                MessageBox.Show(ex.Message)
+                Logging(Now.ToString & ": ERROR INS_NUM " & TBSTrx & " " & ex.Message)
             End Try
         End With
     End Sub
@@ -471,7 +474,7 @@ Partial Module Telegrams
         Try
             Cmd.ExecuteNonQuery()
         Catch ex As Exception
-            MsgBox("ERROR Update Transaksi " & ex.Message, vbCritical)
+            Logging(Now.ToString & ": ERROR Update Transaksi " & TBSTrx & " " & ex.Message)
         End Try
     End Sub
 

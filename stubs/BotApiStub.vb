@@ -91,6 +91,14 @@ Public Class BotApiStub
             Case "sendMessage"
                 Dim chat = CLng(args("chat_id").ToString())
                 SyncLock Gate
+                    Dim reply = args("reply_parameters")
+                    If reply IsNot Nothing AndAlso reply("allow_sending_without_reply") Is Nothing Then
+                        Dim replied = Find(chat, Function(x) CInt(x("message_id")) = CInt(reply("message_id")))
+                        If replied Is Nothing OrElse replied("deleted") IsNot Nothing Then
+                            status = 400
+                            Return Refusal(400, "Bad Request: replied message not found")
+                        End If
+                    End If
                     Dim m = NewMessage(chat, New JsonObject From {{"id", BotId}, {"is_bot", True}, {"first_name", "Bot"}})
                     m("text") = CStr(args("text"))
                     If args("parse_mode") IsNot Nothing Then m("parse_mode") = CStr(args("parse_mode"))
@@ -167,15 +175,15 @@ Public Class BotApiStub
     End Function
 
     ''' <summary>
-    ''' Presses the button with that label on the newest message of the chat that shows it; a
-    ''' press on a deleted message is refused.
+    ''' Presses the button with that label on the newest message of the chat that shows it and is
+    ''' not deleted.
     ''' </summary>
     Private Function UserPress(chat As Long, label As String, ByRef status As Integer) As String
         SyncLock Gate
-            Dim m = Find(chat, Function(x) Labels(x, "inline_keyboard").Any(Function(b) CStr(b("text")) = label))
-            If m Is Nothing OrElse m("deleted") IsNot Nothing Then
+            Dim m = Find(chat, Function(x) x("deleted") Is Nothing AndAlso Labels(x, "inline_keyboard").Any(Function(b) CStr(b("text")) = label))
+            If m Is Nothing Then
                 status = 400
-                Return Refusal(400, If(m Is Nothing, "no message shows the button ", "the message is deleted: ") & label)
+                Return Refusal(400, "no message shows the button " & label)
             End If
             Dim button = Labels(m, "inline_keyboard").First(Function(b) CStr(b("text")) = label)
             Queue(New JsonObject From {{"callback_query", New JsonObject From {

@@ -220,7 +220,7 @@ Public Class SqlServerStub
                     End Using
                 End Using
             End SyncLock
-        Catch ex As Exception When TypeOf ex Is SqliteException OrElse TypeOf ex Is FormatException
+        Catch ex As Exception When TypeOf ex Is SqliteException OrElse TypeOf ex Is FormatException OrElse TypeOf ex Is ArgumentOutOfRangeException
             ms.SetLength(0)
             Dim text = Encoding.Unicode.GetBytes(ex.Message)
             w.Write(CByte(&HAA)) : w.Write(CUShort(14 + text.Length)) : w.Write(50000) : w.Write(CByte(1)) : w.Write(CByte(16))
@@ -311,12 +311,12 @@ Public Class SqlServerStub
     End Function
 
     Private Shared ReadOnly UsDate As New Regex("^(\d{1,2})/(\d{1,2})/(\d{4})(?: (\d{1,2}):(\d{2})(?::(\d{2}))?(?: ?([AP]M))?)?$", RegexOptions.IgnoreCase)
-    Private Shared ReadOnly DayOnly As New Regex("^\d{4}-\d{2}-\d{2}$")
 
     ''' <summary>
     ''' The SQL as SQL Server reads it, for SQLite: ISNULL becomes IFNULL, parameter names are
     ''' matched without regard to case, and date literals (month-day-year, SQL Server's default
-    ''' reading, or year-month-day) take the stored form yyyy-MM-dd HH:mm:ss.
+    ''' reading, or year-month-day with or without dashes) take the stored form yyyy-MM-dd HH:mm:ss;
+    ''' a month-day-year one that is no date, such as month 16, is refused.
     ''' </summary>
     Public Shared Function Translate(sql As String) As String
         Dim sb As New StringBuilder
@@ -356,7 +356,8 @@ Public Class SqlServerStub
     End Function
 
     Private Shared Function DateText(s As String) As String
-        If DayOnly.IsMatch(s) Then Return s & " 00:00:00"
+        Dim day As DateTime
+        If DateTime.TryParseExact(s, {"yyyy-MM-dd", "yyyyMMdd"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, day) Then Return day.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         Dim m = UsDate.Match(s)
         If Not m.Success Then Return s
         Dim hour = If(m.Groups(4).Success, CInt(m.Groups(4).Value), 0)

@@ -15,7 +15,10 @@ Public Class TopupStub
     Private LastTrx As Integer
     Public ReadOnly Port As Integer
 
-    ''' <summary>productsFile: one product a line, "code;kind;nominal;price", kind PLN or PULSA.</summary>
+    ''' <summary>
+    ''' productsFile: one product a line, "code;kind;nominal;price", kind PLN (a token at once),
+    ''' PULSA (in process) or DATA (done at once).
+    ''' </summary>
     Public Sub New(port As Integer, user As String, key As String, productsFile As String)
         Me.Port = port
         Me.User = user
@@ -39,8 +42,12 @@ Public Class TopupStub
                     answer = CStr(Deposit)
                 Else
                     Dim doc As New XmlDocument
-                    doc.Load(ctx.Request.InputStream)
-                    answer = Topup(Function(name) doc.DocumentElement(name)?.InnerText)
+                    Try
+                        doc.Load(ctx.Request.InputStream)
+                        answer = Topup(Function(name) doc.DocumentElement(name)?.InnerText)
+                    Catch ex As XmlException
+                        answer = Me.Answer(2, "XML tidak valid: " & ex.Message)
+                    End Try
                 End If
             End SyncLock
             Dim bytes = Encoding.UTF8.GetBytes(answer)
@@ -67,9 +74,11 @@ Public Class TopupStub
         Used.Add(refId)
         Deposit -= CDbl(product(3))
         LastTrx += 1
-        If product(1) <> "PLN" Then Return Answer(0, "PROCESS", "")
-        ' A 20-digit token from the request; the R1/1300VA tariff at 1444.70 a kWh.
+        If product(1) = "PULSA" Then Return Answer(0, "PROCESS", "")
+        ' 20 digits from the request: a DATA product's serial number, or a token.
         Dim digits = String.Concat(Encoding.ASCII.GetBytes(Md5Hex(refId & hp)).Take(20).Select(Function(b) CStr(b Mod 10)))
+        If product(1) = "DATA" Then Return Answer(1, "SUCCESS", digits)
+        ' The token in groups of four; the R1/1300VA tariff at 1444.70 a kWh.
         Dim token = String.Join("-", Enumerable.Range(0, 5).Select(Function(i) digits.Substring(i * 4, 4)))
         Return Answer(1, "SUCCESS", token & "/PELANGGAN " & hp & "/R1/1300VA/" & (CDbl(product(2)) / 1444.7).ToString("0.00", Globalization.CultureInfo.InvariantCulture))
     End Function

@@ -55,7 +55,8 @@ Public Class BotFixture
         Exec("INSERT INTO TBLNasabah VALUES ('4001','Calon Satu','Jl. Baru 1','ID4001','0811000001','Pria',NULL)")
         Exec("INSERT INTO TBLNasabah VALUES ('4002','Kembar Satu','Jl. Baru 2','ID4002','0811000002','Pria',NULL)")
         Exec("INSERT INTO TBLNasabah VALUES ('4003','Kembar Dua','Jl. Baru 2','ID4003','0811000002','Wanita',NULL)")
-        For Each row In {"PLN20,20000,21500,20500,PLN", "TSEL10,10000,11500,10200,TELKOMSEL"}
+        ' htelkomselTEL3HR is one of the codes the bot leaves out of the nominal menu.
+        For Each row In {"PLN20,20000,21500,20500,PLN", "TSEL10,10000,11500,10200,TELKOMSEL", "htelkomselTEL3HR,3000,4000,3500,TELKOMSEL", "XLD10,10000,11000,10300,XL"}
             Exec("INSERT INTO MoPulPriceList VALUES (@p0,@p1,@p2,@p3,@p4)", row.Split(","c))
         Next
         ' The stand-in types an empty answer's columns as text, and dsTBS_Nasabah keeps the types of
@@ -152,9 +153,7 @@ Public Class Member
     ''' sure no more follow.
     ''' </summary>
     Private Function Act(action As String, value As String, count As Integer) As List(Of Reply)
-        Using web As New WebClient
-            web.DownloadString(Url(action) & "&" & If(action = "send", "text", "button") & "=" & Uri.EscapeDataString(value))
-        End Using
+        Post(action, value)
         BotFixture.WaitFor(Function() Read(Seen).Count >= count)
         Thread.Sleep(300)
         Dim got = Read(Seen)
@@ -162,6 +161,13 @@ Public Class Member
         If count > 0 Then Seen = got.Last().Id
         Return got
     End Function
+
+    ''' <summary>Sends a text ("send") or presses a button ("press") without waiting.</summary>
+    Public Sub Post(action As String, value As String)
+        Using web As New WebClient
+            web.DownloadString(Url(action) & "&" & If(action = "send", "text", "button") & "=" & Uri.EscapeDataString(value))
+        End Using
+    End Sub
 
     Public Function Say(text As String, Optional count As Integer = 1) As List(Of Reply)
         Return Act("send", text, count)

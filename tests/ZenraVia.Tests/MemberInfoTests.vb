@@ -151,8 +151,16 @@ Public Class MemberInfoTests
     <Fact>
     Public Sub MutasiRcGiroListsThisMonth()
         Giro("G3015", "3015")
-        Dim text = Fx.Chat(3015).Ask("MUTASI RC/GIRO").Text
-        Assert.EndsWith("---" & vbNewLine & Format(Today, "dd.MM") & " D    2,500    12,500" & vbNewLine & "```", text)
+        ' Also where dates are written day first.
+        For Each culture In {Globalization.CultureInfo.InvariantCulture, New Globalization.CultureInfo("en-GB")}
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = culture
+            Try
+                Dim text = Fx.Chat(3015).Ask("MUTASI RC/GIRO").Text
+                Assert.EndsWith("---" & vbNewLine & Format(Today, "dd.MM") & " D    2,500    12,500" & vbNewLine & "```", text)
+            Finally
+                Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
+            End Try
+        Next
     End Sub
 
     <Fact>
@@ -190,12 +198,21 @@ Public Class MemberInfoTests
 
     <Fact>
     Public Sub TagihanAddsLastPeriodsShortfallToThisBill()
-        Loan("L3019", "3019", 8000000)
+        ' L3019 has a shortfall from last period, L3019B no arrears, L3019C no shortfall, and
+        ' L3019D's row lacks its loan type.
+        For Each account In {"L3019", "L3019B", "L3019C", "L3019D"}
+            Loan(account, "3019", 8000000)
+        Next
         Fx.Exec("INSERT INTO PIUTANG_B_Tunggakan_Bln_2 VALUES ('L3019','Anggota',12000000,1.5,'Flat',8000000,2,1000000,180000,NULL,1180000,10)")
         Fx.Exec("INSERT INTO Piutang_B_Kurang_Sum VALUES ('L3019',150000)")
-        Dim reply = Fx.Chat(3019).Ask("TAGIHAN")
+        Fx.Exec("INSERT INTO PIUTANG_B_Tunggakan_Bln_2 VALUES ('L3019C','Anggota',12000000,1.5,'Flat',8000000,1,1000000,180000,0,1180000,3)")
+        Fx.Exec("INSERT INTO PIUTANG_B_Tunggakan_Bln_2 VALUES ('L3019D','Anggota',12000000,1.5,NULL,8000000,1,1000000,180000,0,1180000,3)")
+        Dim replies = Fx.Chat(3019).Say("TAGIHAN", 2)
         Assert.Contains("Jumlah Angsuran : 2 Kali" & vbNewLine & "    Pokok           : 1,000,000" & vbNewLine & "    Bunga           : 180,000" & vbNewLine &
-                        "    Denda           : 0" & vbNewLine & "    Tunggakan Lalu  : 150,000" & vbNewLine & "    Tagihan Total   : 1,330,000", reply.Text)
-        Assert.Equal("SALDO PINJAMAN", reply.Buttons(0))
+                        "    Denda           : 0" & vbNewLine & "    Tunggakan Lalu  : 150,000" & vbNewLine & "    Tagihan Total   : 1,330,000", replies(0).Text)
+        Assert.Equal("SALDO PINJAMAN", replies(0).Buttons(0))
+        Assert.Contains("Rekening        : L3019C", replies(1).Text)
+        Assert.Contains("Tunggakan Lalu  : 0" & vbNewLine & "    Tagihan Total   : 1,180,000", replies(1).Text)
+        Assert.Contains(": ERROR Cek Tagihan L3019D ", File.ReadAllText(BotFixture.LogFile))
     End Sub
 End Class

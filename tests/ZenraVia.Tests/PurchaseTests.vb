@@ -14,14 +14,18 @@ Public Class PurchaseTests
         Return Fx.Chat(id)
     End Function
 
-    ''' <summary>E-COMMERCE, BELI, the operator, the nominal, then the savings account's button.</summary>
-    Private Function Order(chat As Member, op As String, nominal As String, account As String) As Reply
+    ''' <summary>
+    ''' E-COMMERCE, BELI, the operator, the nominal, then (after what another member does meanwhile)
+    ''' the savings account's button.
+    ''' </summary>
+    Private Function Order(chat As Member, op As String, nominal As String, account As String, Optional meanwhile As Action = Nothing) As Reply
         Assert.Equal({"BELI", "BAYAR", "KEMBALI"}, chat.Ask("E-COMMERCE").Buttons)
-        Assert.Equal({"PLN", "TELKOMSEL"}, chat.Press("BELI").Single().Buttons)
-        chat.Press(op)
+        Assert.Equal({"PLN", "TELKOMSEL", "XL"}, chat.Press("BELI").Single().Buttons)
+        Assert.Equal({nominal}, chat.Press(op).Single().Buttons)
         Dim accounts = chat.Press(nominal).Single()
         Assert.Equal("Pilih Rekening :", accounts.Text)
         Assert.Equal({account}, accounts.Buttons)
+        meanwhile?.Invoke()
         Return chat.Press(account).Single()
     End Function
 
@@ -50,7 +54,7 @@ Public Class PurchaseTests
     Public Sub PhoneCreditIsInProcessAndTheNextOrderSeesTheNewBalance()
         Dim chat = Member(3021, 100000)
         Order(chat, "TELKOMSEL", "10000#Rp.11,500", "P3021#Saldo : 100,000")
-        Assert.Equal("Transaksi Sedang Diproses", chat.Ask("081300000001").Text)
+        Assert.Equal("Transaksi Sedang Diproses", chat.Ask("0813&0001").Text)
         BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3021' AND Status=1").Rows.Count = 1)
         Assert.Equal(11500.0, Debits("P3021").Rows(0)("Debet"))
         Order(chat, "TELKOMSEL", "10000#Rp.11,500", "P3021#Saldo : 88,500")
@@ -68,6 +72,12 @@ Public Class PurchaseTests
             BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3022' AND Status=1").Rows.Count = 1)
             Assert.StartsWith("Saldo deposit tidak cukup", Fx.Query("SELECT Message FROM MoPulPrepaid WHERE Tujuan='555555555555'").Rows(0)(0))
             Assert.Equal(0, Debits("P3022").Rows.Count)
+            ' A provider that cannot be reached logs a connection error, not the last answer.
+            BotFixture.Settings()("TopupURL") = "http://127.0.0.1:" & BotFixture.FreePort() & "/"
+            Order(chat, "PLN", "20000#Rp.21,500", "P3022#Saldo : 100,000")
+            chat.Say("555555555555", 0)
+            BotFixture.WaitFor(Function() File.ReadAllText(BotFixture.LogFile).Contains("KONEKSI ERROR"))
+            Assert.DoesNotContain("Saldo deposit tidak cukup", File.ReadAllLines(BotFixture.LogFile).Last())
         Finally
             BotFixture.Settings()("TopupURL") = funded
         End Try
@@ -75,7 +85,45 @@ Public Class PurchaseTests
 
     <Fact>
     Public Sub AccountHoldingLessThanThePriceIsRefused()
-        Assert.Equal("Saldo Tidak Cukup", Order(Member(3023, 10000), "PLN", "20000#Rp.21,500", "P3023#Saldo : 10,000").Text)
+        ' Meanwhile another member picks a nominal below this account's balance.
+        Dim other = Member(3025, 5000)
+        Assert.Equal("Saldo Tidak Cukup", Order(Member(3023, 15000), "PLN", "20000#Rp.21,500", "P3023#Saldo : 15,000",
+                                                Sub() Order(other, "TELKOMSEL", "10000#Rp.11,500", "P3025#Saldo : 5,000")).Text)
+    End Sub
+
+    <Fact>
+    Public Sub DataPackageDoneAtOnceIsSavedAndDebited()
+        Dim chat = Member(3026, 100000)
+        Order(chat, "XL", "10000#Rp.11,000", "P3026#Saldo : 100,000")
+        Assert.Equal("Transaksi Sukses", chat.Ask("081700000001").Text)
+        BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3026' AND Status=1").Rows.Count = 1)
+        Assert.Equal({11000.0, 89000.0}, Debits("P3026").Rows.Cast(Of DataRow).Single().ItemArray.Skip(1))
+        Assert.Equal(1, Fx.Query("SELECT * FROM MoPulPrepaid WHERE Tujuan='081700000001' AND Status LIKE '1%'").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub StaleOperatorButtonIsIgnored()
+        Dim chat = Member(3027, 100000)
+        chat.Ask("E-COMMERCE")
+        chat.Press("BELI")
+        chat.Ask("E-COMMERCE")
+        chat.Press("BELI")
+        chat.Press("PLN")
+        ' The first operator menu is still shown, and the order waits for a nominal.
+        chat.Press("TELKOMSEL", 0)
+        Assert.Equal("Pilih Rekening :", chat.Press("20000#Rp.21,500").Single().Text)
+    End Sub
+
+    <Fact>
+    Public Sub ButtonAndMessageOfTwoMembersAtOnceAreAnsweredEach()
+        Dim buyer = Fx.Chat(3028)
+        Dim menu = buyer.Ask("E-COMMERCE")
+        Dim other = Fx.Chat(3029)
+        buyer.Post("press", "BELI")
+        other.Post("send", "/start")
+        BotFixture.WaitFor(Function() buyer.Read(menu.Id).Count = 1 AndAlso other.Read(0).Count = 1)
+        Assert.Equal("Silahkan Pilih Operator", buyer.Read(menu.Id).Single().Text)
+        Assert.Contains("Anggota 3029", other.Read(0).Single().Text)
     End Sub
 
     <Fact>
