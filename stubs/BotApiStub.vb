@@ -175,15 +175,15 @@ Public Class BotApiStub
     End Function
 
     ''' <summary>
-    ''' Presses the button with that label on the newest message of the chat that shows it and is
-    ''' not deleted.
+    ''' Presses the button with that label on the newest message of the chat that shows it; a
+    ''' press on a deleted message is refused.
     ''' </summary>
     Private Function UserPress(chat As Long, label As String, ByRef status As Integer) As String
         SyncLock Gate
-            Dim m = Find(chat, Function(x) x("deleted") Is Nothing AndAlso Labels(x, "inline_keyboard").Any(Function(b) CStr(b("text")) = label))
-            If m Is Nothing Then
+            Dim m = Find(chat, Function(x) Labels(x, "inline_keyboard").Any(Function(b) CStr(b("text")) = label))
+            If m Is Nothing OrElse m("deleted") IsNot Nothing Then
                 status = 400
-                Return Refusal(400, "no message shows the button " & label)
+                Return Refusal(400, If(m Is Nothing, "no message shows the button ", "the message is deleted: ") & label)
             End If
             Dim button = Labels(m, "inline_keyboard").First(Function(b) CStr(b("text")) = label)
             Queue(New JsonObject From {{"callback_query", New JsonObject From {

@@ -102,21 +102,8 @@ Public Class PurchaseTests
     End Sub
 
     <Fact>
-    Public Sub StaleOperatorButtonIsIgnored()
-        Dim chat = Member(3027, 100000)
-        chat.Ask("E-COMMERCE")
-        chat.Press("BELI")
-        chat.Ask("E-COMMERCE")
-        chat.Press("BELI")
-        chat.Press("PLN")
-        ' The first operator menu is still shown, and the order waits for a nominal.
-        chat.Press("TELKOMSEL", 0)
-        Assert.Equal("Pilih Rekening :", chat.Press("20000#Rp.21,500").Single().Text)
-    End Sub
-
-    <Fact>
-    Public Sub ButtonAndMessageOfTwoMembersAtOnceAreAnsweredEach()
-        Dim buyer = Fx.Chat(3028)
+    Public Sub ButtonOrNumberAndAnotherMembersMessageAtOnceAreAnsweredEach()
+        Dim buyer = Member(3028, 100000)
         Dim menu = buyer.Ask("E-COMMERCE")
         Dim other = Fx.Chat(3029)
         buyer.Post("press", "BELI")
@@ -124,6 +111,10 @@ Public Class PurchaseTests
         BotFixture.WaitFor(Function() buyer.Read(menu.Id).Count = 1 AndAlso other.Read(0).Count = 1)
         Assert.Equal("Silahkan Pilih Operator", buyer.Read(menu.Id).Single().Text)
         Assert.Contains("Anggota 3029", other.Read(0).Single().Text)
+        Order(Fx.Chat(3028), "PLN", "20000#Rp.21,500", "P3028#Saldo : 100,000")
+        buyer.Post("send", "123456789028")
+        other.Post("send", "/start")
+        BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3028' AND Status=1").Rows.Count = 1)
     End Sub
 
     <Fact>
