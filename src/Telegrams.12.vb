@@ -43,10 +43,12 @@ Partial Module Telegrams
                             Dim Bunga_Pokok As String = Format(dr_Tunggakan("Bunga_Rp"), "###,##0")
                             Dim Denda As String = Format(dr_Tunggakan("Denda"), "###,##0")
                             Dim Tagihan As String = Format(dr_Tunggakan("Jumlah"), "###,##0")
-                            Dim SBulan As String = Format(If(IsDBNull(dr_Tunggakan("Tlalu")), 0, dr_Tunggakan("Tlalu")), "###,##0")
-                            ' The total is last period's shortfall (0 when there is none) plus the
-                            ' current bill, for example 150000 + 300000 gives "450,000".
-                            Dim Total_Tagihan As String = Format(If(IsDBNull(dr_Tunggakan("Tlalu")), 0, dr_Tunggakan("Tlalu")) + dr_Tunggakan("Jumlah"), "###,##0")
+                            ' Last period's shortfall, 0 when there is none.
+                            Dim TLalu As Double = If(IsDBNull(dr_Tunggakan("Tlalu")), 0, dr_Tunggakan("Tlalu"))
+                            Dim SBulan As String = Format(TLalu, "###,##0")
+                            ' The total is last period's shortfall plus the current bill, for
+                            ' example 150000 + 300000 gives "450,000".
+                            Dim Total_Tagihan As String = Format(TLalu + dr_Tunggakan("Jumlah"), "###,##0")
                             Dim Bulan As String = Format(dr_Tunggakan("Bulan"), "###,##0")
                             ' Pesan is overwritten on each row, so only the last row of this
                             ' account is sent; an account without rows sends nothing.

@@ -29,6 +29,10 @@ Public Class PurchaseTests
         Return chat.Press(account).Single()
     End Function
 
+    Private Sub WaitForClosedOrder(uid As String)
+        BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID=@p0 AND Status=1", uid).Rows.Count = 1)
+    End Sub
+
     Private Function Debits(account As String) As DataTable
         Return Fx.Query("SELECT No_Trx, Debet, Saldo FROM TBS_Transaksi WHERE No_Rek=@p0 AND Kode_Trx='5001'", account)
     End Function
@@ -40,7 +44,7 @@ Public Class PurchaseTests
         Dim token = chat.Ask("123456789012").Text
         Assert.Contains("IDPEL       : 123456789012" & vbNewLine & "NAMA        : PELANGGAN 123456789012" & vbNewLine & "TARIF       : R1/1300VA" & vbNewLine & "KWH         : 13.84", token)
         Assert.Matches("TOKEN       : \d{4}-\d{4}-\d{4}-\d{4}-\d{4}```$", token)
-        BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3020' AND Status=1").Rows.Count = 1)
+        WaitForClosedOrder("3020")
         Dim sale = Fx.Query("SELECT Kode, HPP, Harga, Laba, TBS_Trx FROM MoPul_Transaksi WHERE TBS_Rek='P3020'").Rows.Cast(Of DataRow).Single()
         Assert.Equal({"PLN20", 20500.0, 21500.0, 1000.0}, sale.ItemArray.Take(4))
         Assert.Matches("^TT" & Format(Date.Today, "yyMMdd") & "\d{5}$", sale("TBS_Trx"))
@@ -55,7 +59,7 @@ Public Class PurchaseTests
         Dim chat = Member(3021, 100000)
         Order(chat, "TELKOMSEL", "10000#Rp.11,500", "P3021#Saldo : 100,000")
         Assert.Equal("Transaksi Sedang Diproses", chat.Ask("0813&0001").Text)
-        BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3021' AND Status=1").Rows.Count = 1)
+        WaitForClosedOrder("3021")
         Assert.Equal(11500.0, Debits("P3021").Rows(0)("Debet"))
         Order(chat, "TELKOMSEL", "10000#Rp.11,500", "P3021#Saldo : 88,500")
     End Sub
@@ -69,7 +73,7 @@ Public Class PurchaseTests
             Dim chat = Member(3022, 100000)
             Order(chat, "PLN", "20000#Rp.21,500", "P3022#Saldo : 100,000")
             Assert.Equal("Transaksi Gagal", chat.Ask("555555555555").Text)
-            BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3022' AND Status=1").Rows.Count = 1)
+            WaitForClosedOrder("3022")
             Assert.StartsWith("Saldo deposit tidak cukup", Fx.Query("SELECT Message FROM MoPulPrepaid WHERE Tujuan='555555555555'").Rows(0)(0))
             Assert.Equal(0, Debits("P3022").Rows.Count)
             ' A provider that cannot be reached logs a connection error, not the last answer.
@@ -96,7 +100,7 @@ Public Class PurchaseTests
         Dim chat = Member(3026, 100000)
         Order(chat, "XL", "10000#Rp.11,000", "P3026#Saldo : 100,000")
         Assert.Equal("Transaksi Sukses", chat.Ask("081700000001").Text)
-        BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3026' AND Status=1").Rows.Count = 1)
+        WaitForClosedOrder("3026")
         Assert.Equal({11000.0, 89000.0}, Debits("P3026").Rows.Cast(Of DataRow).Single().ItemArray.Skip(1))
         Assert.Equal(1, Fx.Query("SELECT * FROM MoPulPrepaid WHERE Tujuan='081700000001' AND Status LIKE '1%'").Rows.Count)
     End Sub
@@ -114,7 +118,7 @@ Public Class PurchaseTests
         Order(Fx.Chat(3028), "PLN", "20000#Rp.21,500", "P3028#Saldo : 100,000")
         buyer.Post("send", "123456789028")
         other.Post("send", "/start")
-        BotFixture.WaitFor(Function() Fx.Query("SELECT * FROM Telegram_Prepaid WHERE UID='3028' AND Status=1").Rows.Count = 1)
+        WaitForClosedOrder("3028")
     End Sub
 
     <Fact>
