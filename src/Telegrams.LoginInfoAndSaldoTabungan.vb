@@ -91,10 +91,10 @@ Partial Module Telegrams
             Dim dt As New DataTable
 
             'TBL_NASABAH
-            Dim NAP As String = "SELECT * FROM TBS_Nasabah_Q WHERE No_ID = '" & dvTBLNasabah(0).Row.Item(0).ToString.Replace("'", "''") & "'"
+            Dim sSQL As String = "SELECT * FROM TBS_Nasabah_Q WHERE No_ID = '" & dvTBLNasabah(0).Row.Item(0).ToString.Replace("'", "''") & "'"
             ' The query uses the first column of the first matching row, which is the lowest
             ' No_ID, with single quotes doubled for the SQL literal.
-            DataTableCreate(NAP, dt)
+            DataTableCreate(sSQL, dt)
             If dt.Rows.Count > 0 Then
                 For Each r As DataRow In dt.Rows
                     ' One message is sent per savings account. Suku_Bunga always shows two

@@ -13,7 +13,7 @@ Partial Module Telegrams
     ''' </summary>
     Private Async Function MessageHandler(ByVal uid As String, ByVal msg As String) As Task
 
-        Dim rm As String = CEK_Steps(uid, "Steps")
+        Dim STP As String = CEK_Steps(uid, "Steps")
 
         ' This check must stay first: while uid equals RegisteringID, every message goes to
         ' REGISTER, including "/start" and menu commands.
@@ -167,7 +167,7 @@ Partial Module Telegrams
             ' check.
             Await sendInlineMessage(uid, "Silahkan pilih menu", IRKM_ECommerce)
 
-        ElseIf rm = "Request IDPEL" Then
+        ElseIf STP = "Request IDPEL" Then
             ' Steps, PulsaOP, Nominal, IDPEL, Harga, TBS_Rek, Tanggal, HPP, SaldoTBS
             Dim Data() As String = CEK_Steps(uid, "All").Split("#")
             Dim cmdKode As New SqlClient.SqlCommand("SELECT Kode FROM MoPulPriceList WHERE Operator=@Operator AND Nominal=@Nominal", SQL_Conn.Open)

@@ -96,13 +96,13 @@ Partial Module Telegrams
 					Try
 						Fungsi.DataTableCreate(SQLQuery, dtHead)
 
-						Dim tmp1 As String
-						Dim tmp2 As String
-						tmp2 = ""
+						Dim str_Angsuran As String
+						Dim str_Rincian As String
+						str_Rincian = ""
 						For Each row1 As DataRow In dtHead.Rows
-							tmp1 = row1.Item("No_Angsuran")
-							If Len(tmp1) < 2 Then
-								tmp1 = Space(2 - Len(tmp1)) & tmp1
+							str_Angsuran = row1.Item("No_Angsuran")
+							If Len(str_Angsuran) < 2 Then
+								str_Angsuran = Space(2 - Len(str_Angsuran)) & str_Angsuran
 							End If
 							Dim str_Pokok As String = ""
 							str_Pokok = Format(row1.Item("Pokok") / 1000, "###,##0")
@@ -119,7 +119,7 @@ Partial Module Telegrams
 							If Len(str_Jumlah) < 7 Then
 								str_Jumlah = Space(7 - Len(str_Jumlah)) & str_Jumlah
 							End If
-							tmp2 = tmp2 & IIf(tmp1 IsNot Nothing, tmp1 & " ", " ") & IIf(Format(row1.Item("Tgl_Bayar"), "ddMMyy") IsNot Nothing, Format(row1.Item("Tgl_Bayar"), "ddMMyy"), "") & "" & str_Pokok & "" & str_Bunga & "" & str_Jumlah & vbCrLf & "" & ""
+							str_Rincian = str_Rincian & IIf(str_Angsuran IsNot Nothing, str_Angsuran & " ", " ") & IIf(Format(row1.Item("Tgl_Bayar"), "ddMMyy") IsNot Nothing, Format(row1.Item("Tgl_Bayar"), "ddMMyy"), "") & "" & str_Pokok & "" & str_Bunga & "" & str_Jumlah & vbCrLf & "" & ""
 						Next
 						Dim msg As String
 						msg = "" &
@@ -129,7 +129,7 @@ Partial Module Telegrams
 							"" & "-----------------------------" & vbCrLf &
 							"" & "No Tgl    Pokok Bunga Jumlah " & vbCrLf &
 							"" & "-----------------------------" & vbCrLf &
-							"" & tmp2 & ""
+							"" & str_Rincian & ""
 						Await sendMessage(uid, "``` " & msg & "```", RKM_Kredit)
 					Catch ex As Exception
 						Logging(Now.ToString & ": ERROR Cek Mutasi Pinjaman " &

@@ -103,10 +103,10 @@ EndProcedure:
             strsearchTBS = "No_ID='" + Public_Var.dvTBLNasabah.Item(0).Row.Item(0).ToString + "'"
             Public_Var.dvTBS_Nasabah = New DataView(Public_Var.dsTBS_Nasabah.Tables(0), strsearchTBS, "No_Rek ASC", DataViewRowState.CurrentRows)
             If Public_Var.dvTBS_Nasabah.Count > 0 Then
-                Dim column As DataRow
+                Dim row As DataRow
                 For Each drv As DataRowView In Public_Var.dvTBS_Nasabah
-                    column = drv.Row
-                    buttonNoRek.Add(column.Item("No_Rek").ToString + "#" + "Saldo : " + Format(column.Item("Saldo"), "###,##0"))
+                    row = drv.Row
+                    buttonNoRek.Add(row.Item("No_Rek").ToString + "#" + "Saldo : " + Format(row.Item("Saldo"), "###,##0"))
                 Next
 
                 Dim marKup As InlineKeyboardMarkup = GetInlineKeyboard(buttonNoRek.ToArray, buttonNoRek.ToArray)
@@ -141,17 +141,17 @@ EndProcedure:
                 Await sendMessage(uid, "Oops, Lebih dari 1 Nasabah ditemukan dengan No.HP " & msg & "." & vbCrLf & "Mohon hubungi " & My.Settings.Naper & " untuk info lebih lanjut", RKM_Register)
                 Exit Function
             End If
-            Dim column As DataRow
+            Dim row As DataRow
             Dim NoID As String
             Dim NamaNasabah As String
             Dim Alamat As String
             Dim NoIdentitas As String
             For Each drv As DataRowView In Public_Var.dvTBLNasabah
-                column = drv.Row
-                NoID = column.Item("No_ID")
-                NamaNasabah = column.Item("Nama_Nasabah")
-                Alamat = column.Item("Alamat")
-                NoIdentitas = column.Item("No_Identitas")
+                row = drv.Row
+                NoID = row.Item("No_ID")
+                NamaNasabah = row.Item("Nama_Nasabah")
+                Alamat = row.Item("Alamat")
+                NoIdentitas = row.Item("No_Identitas")
             Next
 
             Dim cmdNasabah As New SqlClient.SqlCommand

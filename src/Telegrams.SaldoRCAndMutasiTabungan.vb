@@ -60,38 +60,38 @@ Partial Module Telegrams
         Public_Var.dvTBLNasabah = New DataView(Public_Var.dsTBLNasabah.Tables(0), sWhere, "No_ID ASC", DataViewRowState.CurrentRows)
         If Public_Var.dvTBLNasabah.Count > 0 Then
 
-            Dim m_RK_QUE As New DataTable
+            Dim dtRekening As New DataTable
             Dim sSQL = "SELECT * FROM TBS_Nasabah_Q WHERE No_ID = '" & Public_Var.dvTBLNasabah(0).Row(0).ToString.Replace("'", "''") & "'"
-            Call DataTableCreate(sSQL, m_RK_QUE)
-            If m_RK_QUE.Rows.Count > 0 Then
-                For Each dr_RK_QUE As DataRow In m_RK_QUE.Rows
-                    Dim dt_Sharing As New DataTable
+            Call DataTableCreate(sSQL, dtRekening)
+            If dtRekening.Rows.Count > 0 Then
+                For Each drRekening As DataRow In dtRekening.Rows
+                    Dim dtMutasi As New DataTable
                     ' Nominal adds both sides, and Kode is D only when Debet is above zero. The
                     ' range runs from the first day of this month to today.
-                    sSQL = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM TBS_Transaksi WHERE No_Rek='" & dr_RK_QUE("No_Rek").ToString.Replace("'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & Format(GetFirstDayOfMonth(), "yyyyMMdd") & "' AND '" & Format(DateTime.Today.Date, "yyyyMMdd") & "' Order By Tgl_Trx DESC,No_Trx DESC"
+                    sSQL = "SELECT  No_Trx, No_Rek, Tgl_Trx, Debet + Kredit AS Nominal, CASE WHEN (Debet > 0) THEN 'D' ELSE 'K' END AS Kode, Saldo FROM TBS_Transaksi WHERE No_Rek='" & drRekening("No_Rek").ToString.Replace("'", "''") & "' AND Kode_Trx<>'1002' AND Tgl_Trx Between '" & Format(GetFirstDayOfMonth(), "yyyyMMdd") & "' AND '" & Format(DateTime.Today.Date, "yyyyMMdd") & "' Order By Tgl_Trx DESC,No_Trx DESC"
                     ' A failure on one account is written to ErrorLog.txt and sends nothing
                     ' for that account, then the loop goes on to the next.
                     Try
-                        Call DataTableCreate(sSQL, dt_Sharing)
-                        Dim msg As String = "No Rek   : " & dr_RK_QUE("No_Rek") & "" & vbNewLine _
-                                          & "" & " Nama     : " & dr_RK_QUE("Nama_Nasabah") & "" & vbNewLine _
-                                          & " " & "Saldo    : " & Format(dr_RK_QUE("Saldo"), "###,##0") & "" & vbNewLine _
+                        Call DataTableCreate(sSQL, dtMutasi)
+                        Dim msg As String = "No Rek   : " & drRekening("No_Rek") & "" & vbNewLine _
+                                          & "" & " Nama     : " & drRekening("Nama_Nasabah") & "" & vbNewLine _
+                                          & " " & "Saldo    : " & Format(drRekening("Saldo"), "###,##0") & "" & vbNewLine _
                                           & "" & " Periode  : " & Format(GetFirstDayOfMonth(), "dd.MM.yyy") & "" & vbNewLine _
                                           & "" & "            " & Format(DateTime.Today.Date, "dd.MM.yyy") & "" & vbNewLine _
                                           & "" & " Dalam Ribuan Rupiah" & vbNewLine _
                                           & "" & "---------------------------" & vbNewLine _
                                           & "" & "Tgl       Nominal     Saldo" & vbNewLine _
                                           & "" & "---------------------------" & vbNewLine & ""
-                        For Each dr_sharing As DataRow In dt_Sharing.Rows
+                        For Each drMutasi As DataRow In dtMutasi.Rows
                             ' Format rounds after the division, so 1,234,567 becomes "1,235".
-                            Dim sNominal = Format(dr_sharing("Nominal") / 1000, "###,##0")
+                            Dim sNominal = Format(drMutasi("Nominal") / 1000, "###,##0")
                             ' Left-padding to 9 and 10 characters keeps the columns under the
                             ' header, but longer values are not cut and push the row wider.
                             If Len(sNominal) < 9 Then sNominal = Space(9 - Len(sNominal)) + sNominal
-                            Dim sSaldo = Format(dr_sharing("Saldo") / 1000, "###,##0")
+                            Dim sSaldo = Format(drMutasi("Saldo") / 1000, "###,##0")
                             If Len(sSaldo) < 10 Then sSaldo = Space(10 - Len(sSaldo)) + sSaldo
 
-                            msg &= Format(dr_sharing("Tgl_Trx"), "dd.MM") & " " & dr_sharing("Kode") & "" & sNominal & "" & sSaldo & "" & vbNewLine & ""
+                            msg &= Format(drMutasi("Tgl_Trx"), "dd.MM") & " " & drMutasi("Kode") & "" & sNominal & "" & sSaldo & "" & vbNewLine & ""
 
                         Next
                         Await sendMessage(uid, "``` " & msg & "```", RKM_Tabungan)

@@ -17,15 +17,15 @@ Partial Module Telegrams
         dvTBLNasabah = New DataView(dsTBLNasabah.Tables(0), Teks, "No_ID ASC",
         DataViewRowState.CurrentRows)
         If dvTBLNasabah.Count > 0 Then
-            Dim dtKredit As New DataTable
+            Dim dtRekening As New DataTable
             Dim Bacateks As String
             ' The view is sorted by No_ID, so the lowest No_ID wins when several rows share one
             ' TelegramID; its first column is matched against No_ID.
             Bacateks = "SELECT * FROM TBB_Nasabah_Q WHERE No_ID = '" +
                 Replace(dvTBLNasabah(0).Row(0).ToString, "'", "''") + "'"
-            DataTableCreate(Bacateks, dtKredit)
-            If dtKredit.Rows.Count > 0 Then
-                For Each row As DataRow In dtKredit.Rows
+            DataTableCreate(Bacateks, dtRekening)
+            If dtRekening.Rows.Count > 0 Then
+                For Each row As DataRow In dtRekening.Rows
                     ' One message is sent per account row. Rates show two decimals in the current
                     ' culture, e.g. 6.5 as "6.50", and amounts as whole numbers with group
                     ' separators, e.g. 1234567 as "1,234,567".
@@ -57,13 +57,13 @@ Partial Module Telegrams
         dvTBLNasabah = New DataView(dsTBLNasabah.Tables(0), Teks, "No_ID ASC",
         DataViewRowState.CurrentRows)
         If dvTBLNasabah.Count > 0 Then
-            Dim dtKredit As New DataTable
+            Dim dtRekening As New DataTable
             Dim Bacateks As String
             Bacateks = "SELECT * FROM TBJ_Nasabah_Q WHERE No_ID = '" +
                 Replace(dvTBLNasabah(0).Row(0).ToString, "'", "''") + "'"
-            DataTableCreate(Bacateks, dtKredit)
-            If dtKredit.Rows.Count > 0 Then
-                For Each row As DataRow In dtKredit.Rows
+            DataTableCreate(Bacateks, dtRekening)
+            If dtRekening.Rows.Count > 0 Then
+                For Each row As DataRow In dtRekening.Rows
                     Await sendMessage(uid, "``` Rekening   : " & row.Item("No_Rek") & " " & vbNewLine &
                                       " " & "Nama       : " & row.Item("Nama_Nasabah") & "" & vbNewLine &
                                       " " & "Suku Bunga : " & Format(row.Item("Suku_Bunga"), "###,##0.#0") & "%" & vbNewLine &

@@ -92,17 +92,17 @@ Partial Module Telegrams
             tr_id = doc.DocumentElement.GetElementsByTagName("tr_id").Item(0).InnerText.ToString & vbNewLine
             If PulsaOP = "PLN" Then
                 CekCount = 0
-                Dim TOKEN_KANG As String
+                Dim TOKEN_Pesan As String
                 ' sn is split on "/" and needs at least five parts: token, name, two tariff parts
                 ' and kWh. Fewer parts makes the TOKEN lookups below throw.
                 Dim TOKEN() As String = sn.Split("/")
                 If Source = "Topup" Then
                     ' TOKEN(2) and TOKEN(3) are joined again with "/" so the tariff shows as one
                     ' value.
-                    TOKEN_KANG = vbNewLine & "IDPEL       : " & Number & vbNewLine & "NAMA        : " & TOKEN(1) & vbNewLine & "TARIF       : " & TOKEN(2) & "/" & TOKEN(3) & vbNewLine & "KWH         : " & TOKEN(4) & vbNewLine & vbNewLine & "TOKEN       : " & TOKEN(0) & ""
+                    TOKEN_Pesan = vbNewLine & "IDPEL       : " & Number & vbNewLine & "NAMA        : " & TOKEN(1) & vbNewLine & "TARIF       : " & TOKEN(2) & "/" & TOKEN(3) & vbNewLine & "KWH         : " & TOKEN(4) & vbNewLine & vbNewLine & "TOKEN       : " & TOKEN(0) & ""
 
 
-                    Await sendMessage(uid, "``` " & TOKEN_KANG & "```", RKM_Default)
+                    Await sendMessage(uid, "``` " & TOKEN_Pesan & "```", RKM_Default)
                     ' Only a Topup source saves a new record and debits the savings account here.
                     ' Other sources only update the saved record.
                     SAVE_Trx("SAVE", ReffID, Number, Kode)

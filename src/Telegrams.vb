@@ -385,7 +385,7 @@ Partial Module Telegrams
     Private Sub GET_NUM()
         Dim digits As Integer
         Dim strID As String
-        Dim strNominal As String
+        Dim strZeros As String
         Dim LastNumber As Integer
         Dim TempNum As String
         ' Transaction numbers are "TT" + yyMMdd + a five-digit daily counter. The LIKE filter
@@ -407,18 +407,18 @@ Partial Module Telegrams
         ' digits gets no padding.
         digits = TempNum.Length
         If digits = 1 Then
-            strNominal = "0000"
+            strZeros = "0000"
         ElseIf digits = 2 Then
-            strNominal = "000"
+            strZeros = "000"
         ElseIf digits = 3 Then
-            strNominal = "00"
+            strZeros = "00"
         ElseIf digits = 4 Then
-            strNominal = "0"
+            strZeros = "0"
         ElseIf digits = 5 Then
-            strNominal = ""
+            strZeros = ""
         End If
 
-        TempNum = "TT" & Format(Date.Today, "yyMMdd") & strNominal & LastNumber.ToString
+        TempNum = "TT" & Format(Date.Today, "yyMMdd") & strZeros & LastNumber.ToString
         ' This sets the module-level TBSTrx that INS_NUM and UPDATE_TBS_Transaksi use, so it must
         ' run before both.
         TBSTrx = TempNum
