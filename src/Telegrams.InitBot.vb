@@ -17,18 +17,17 @@ Partial Module Telegrams
         Try
             ' This assignment replaces the process-wide protocol set with TLS 1.2 only.
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            Dim Token As String = My.Settings.TelegramToken
-            BOT = New TelegramBotClient(New TelegramBotClientOptions(Token, My.Settings.BotApiServer), Nothing)
+            BOT = New TelegramBotClient(New TelegramBotClientOptions(My.Settings.TelegramToken, My.Settings.BotApiServer), Nothing)
 
             'Run BOT receive mode
             BOT.StartReceiving(AddressOf HandleUpdateAsync, AddressOf HandleErrorAsync, Nothing, Nothing)
 
             ' A bad token or network error raises here and lands in the Catch.
-            Dim BotUser As User = Await BOT.GetMe()
+            Await BOT.GetMe()
             Logging(Now.ToString & ": " & "Bot Started")
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
-            Logging(Now.ToString & ": " & ex.Message.ToString)
+            Logging(Now.ToString & ": " & ex.Message)
         End Try
 
         ' Each button's callback data equals its label text.

@@ -64,15 +64,15 @@ Partial Module Telegrams
             Public_Var.dtPrepaidOP.AcceptChanges()
 
         Catch ex As Exception
-            Call Logging(Now.ToString + ": ERROR Pilih Nominal " + ex.Message.ToString)
-            GoTo EndProcedure
+            Call Logging(Now.ToString + ": ERROR Pilih Nominal " + ex.Message)
+            Exit Function
         End Try
 
         Dim buttonNominal As New List(Of String)
         Dim buttonKode As New List(Of String)
         For Each DtRow As DataRow In Public_Var.dtPrepaidOP.Rows
-            buttonNominal.Add(DtRow(1).ToString + "#" + "Rp." + Format(DtRow(2), "###,##0").ToString)
-            buttonKode.Add(DtRow(1).ToString + "#" + DtRow(2).ToString + "#" + DtRow(3).ToString)
+            buttonNominal.Add(DtRow("Nominal").ToString + "#" + "Rp." + Format(DtRow("Harga"), "###,##0"))
+            buttonKode.Add(DtRow("Nominal").ToString + "#" + DtRow("Harga").ToString + "#" + DtRow("HPP").ToString)
         Next
         Dim marKup As InlineKeyboardMarkup = GetInlineKeyboard(buttonNominal.ToArray, buttonKode.ToArray)
 
@@ -84,11 +84,8 @@ Partial Module Telegrams
             parseMode:=Types.Enums.ParseMode.Markdown,
             replyMarkup:=marKup)
         Catch ex As Exception
-            Call Logging(Now.ToString + ": ERROR Send " + ex.Message.ToString)
+            Call Logging(Now.ToString + ": ERROR Send " + ex.Message)
         End Try
-        GoTo EndProcedure
-
-EndProcedure:
     End Function
 
     Public Async Function PilihTBS(destID As String, Text As String) As Task
@@ -119,7 +116,7 @@ EndProcedure:
                     parseMode:=Types.Enums.ParseMode.Markdown,
                     replyMarkup:=marKup)
                 Catch ex As Exception
-                    Call Logging(Now.ToString + ": ERROR Send " + ex.Message.ToString)
+                    Call Logging(Now.ToString + ": ERROR Send " + ex.Message)
                 End Try
             Else
                 Await sendMessage(uid, "Oops, Anda belum mempunyai Rekening Tabungan", RKM_Default)

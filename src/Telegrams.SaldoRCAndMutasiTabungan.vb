@@ -28,7 +28,7 @@ Partial Module Telegrams
                         ' A null or non-numeric Limit or Saldo throws here and shows the remaining
                         ' limit as 0. Example: Limit 50,000,000 minus Saldo 12,500,000 gives
                         ' 37,500,000.
-                        sisa_limit = (CDbl(dr_RK_QUE("Limit") - dr_RK_QUE("Saldo")))
+                        sisa_limit = dr_RK_QUE("Limit") - dr_RK_QUE("Saldo")
                     Catch ex As Exception
                         sisa_limit = 0
                     End Try

@@ -82,14 +82,14 @@ Partial Module Telegrams
     ''' The Harga and HPP parameters hide the module fields of the same names inside this method.
     ''' </summary>
     Private Async Function GET_Result(ByVal Source As String, ByVal ReffID As String, ByVal PulsaOP As String, ByVal Number As String, ByVal Harga As Double, ByVal HPP As Double, ByVal Kode As String, ByVal TBSRek As String, ByVal Saldo As Double) As Task
-        status = doc.DocumentElement.GetElementsByTagName("status").Item(0).InnerText.ToString & vbNewLine
+        status = doc.DocumentElement.GetElementsByTagName("status").Item(0).InnerText & vbNewLine
         ' Status 1 records the outcome. Status 0 debits a Topup and reports it as in progress. Any
         ' other value only saves the record and reports failure.
         If status = 1 Then
-            message = doc.DocumentElement.GetElementsByTagName("message").Item(0).InnerText.ToString & vbNewLine
-            sn = doc.DocumentElement.GetElementsByTagName("sn").Item(0).InnerText.ToString & vbNewLine
-            balance = doc.DocumentElement.GetElementsByTagName("balance").Item(0).InnerText.ToString & vbNewLine
-            tr_id = doc.DocumentElement.GetElementsByTagName("tr_id").Item(0).InnerText.ToString & vbNewLine
+            message = doc.DocumentElement.GetElementsByTagName("message").Item(0).InnerText & vbNewLine
+            sn = doc.DocumentElement.GetElementsByTagName("sn").Item(0).InnerText & vbNewLine
+            balance = doc.DocumentElement.GetElementsByTagName("balance").Item(0).InnerText & vbNewLine
+            tr_id = doc.DocumentElement.GetElementsByTagName("tr_id").Item(0).InnerText & vbNewLine
             If PulsaOP = "PLN" Then
                 CekCount = 0
                 Dim TOKEN_Pesan As String
@@ -129,10 +129,10 @@ Partial Module Telegrams
             Result = message & "SN : " & sn & vbNewLine & "TR_ID : " & tr_id & "SALDO : " & balance
         ElseIf status = 0 Then
 
-            message = doc.DocumentElement.GetElementsByTagName("message").Item(0).InnerText.ToString & vbNewLine
+            message = doc.DocumentElement.GetElementsByTagName("message").Item(0).InnerText & vbNewLine
             sn = ""
             balance = ""
-            tr_id = doc.DocumentElement.GetElementsByTagName("tr_id").Item(0).InnerText.ToString & vbNewLine
+            tr_id = doc.DocumentElement.GetElementsByTagName("tr_id").Item(0).InnerText & vbNewLine
             If Source = "Topup" Then
                 SAVE_Trx("SAVE", ReffID, Number, Kode)
                 GET_NUM()
@@ -144,7 +144,7 @@ Partial Module Telegrams
 
             End If
         Else
-            message = doc.DocumentElement.GetElementsByTagName("message").Item(0).InnerText.ToString & vbNewLine
+            message = doc.DocumentElement.GetElementsByTagName("message").Item(0).InnerText & vbNewLine
             balance = ""
             tr_id = ""
             sn = ""

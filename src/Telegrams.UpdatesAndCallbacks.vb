@@ -41,9 +41,8 @@ Partial Module Telegrams
     Private Async Function CallbackQuery(e As CallbackQuery) As Task
         Dim STP As String = ""
         uid = e.From.Id.ToString
-        msg = e.Data.ToString
+        msg = e.Data
         msgid = e.Message.MessageId
-        Dim InMsgid As Integer = e.InlineMessageId
         If uid <> Nothing And msg <> Nothing Then
             ''ANSWER
             Try
@@ -104,7 +103,7 @@ Partial Module Telegrams
         Dim Keys As New List(Of String)
 
         For Each row As DataRow In dtMopul_Pricelist.Rows
-            Keys.Add(row.Item(0).ToString)
+            Keys.Add(row.Item("Operator").ToString)
         Next
 
         Dim RKM As InlineKeyboardMarkup = GetInlineKeyboard(Keys.ToArray, Keys.ToArray)

@@ -87,8 +87,7 @@ Partial Module Telegrams
     ''' to the user.
     ''' </summary>
     Private Function HandleErrorAsync(botClient As ITelegramBotClient, exception As Exception, cancellationToken As CancellationToken) As Task
-        Dim errorMessage = exception.ToString
-        Debug.WriteLine(errorMessage)
+        Debug.WriteLine(exception.ToString)
         Return Task.CompletedTask
     End Function
 
@@ -273,10 +272,9 @@ Partial Module Telegrams
         doc = Nothing
         Try
             Dim req As HttpWebRequest = WebRequest.Create(URL)
-            Dim ReqText As String = Str
             ' The body is encoded as ASCII, so any non-ASCII character in the number or code is
             ' sent as "?". ContentLength is taken from these same bytes.
-            Dim byteArray As Byte() = Encoding.ASCII.GetBytes(ReqText)
+            Dim byteArray As Byte() = Encoding.ASCII.GetBytes(Str)
 
             req.Method = "POST"
             req.ContentType = "application/xml"
@@ -292,8 +290,7 @@ Partial Module Telegrams
             Using res As HttpWebResponse = req.GetResponse()
 
                 doc = New XmlDocument()
-                Dim xmlReader As XmlTextReader = Nothing
-                xmlReader = New XmlTextReader(res.GetResponseStream())
+                Dim xmlReader As New XmlTextReader(res.GetResponseStream())
                 ' Without a resolver, the response XML cannot pull in external entities or DTDs.
                 xmlReader.XmlResolver = Nothing
                 doc.Load(xmlReader)
@@ -304,7 +301,7 @@ Partial Module Telegrams
             ' This runs for any failure, including one inside GET_Result. If this request loaded no
             ' response, doc is Nothing and the result is "KONEKSI ERROR".
             Try
-                Result = doc.InnerText.ToString
+                Result = doc.InnerText
             Catch ex2 As Exception
                 Result = "KONEKSI ERROR"
             End Try
@@ -384,7 +381,6 @@ Partial Module Telegrams
 
     Private Sub GET_NUM()
         Dim digits As Integer
-        Dim strID As String
         Dim strZeros As String
         Dim LastNumber As Integer
         Dim TempNum As String
